@@ -2725,7 +2725,7 @@ Partial Public Class WelroNor
                         RetArr(2) = "LWPOLYLINE"
                     Case "TEXT"
                         ReDim RetArr(0)
-                        RetArr(0) = GetType(DBText).ToString
+                        RetArr(0) = "TEXT"
                     Case "SHAPE"
                         ReDim RetArr(0)
                         RetArr(0) = "SHAPE"

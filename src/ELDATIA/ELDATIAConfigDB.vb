@@ -697,7 +697,7 @@ Partial Public Class ELDATIAConfigDb
 
 		If DBFileName.ToLower Like "*.sqldef" Then
 			tmpCurDbType = DBType.SQLServer
-		ElseIf DBFileName.ToLower Like "*.mdb" Then
+		ElseIf DBFileName.ToLower Like "*.mdb" OrElse DBFileName.ToLower Like "*.accdb" Then
 			tmpCurDbType = DBType.Access
 		End If
 

@@ -262,10 +262,11 @@ Partial Public Class ELDATIAConfigDb
 					MessageAdd("Fehler bei Zugriff auf Datenbank:" & vbCrLf & dbName, "TORTERIO.ELDATIA.ELDATIAConfigDb.getAddFuncItems")
 				End If
 			Else
-				Dim t As Task(Of WelroNor.JSonGewerkList) = Task.Run(Function() GEtGewerkNamesJSON(ConfigId))
+				Dim t As Task(Of WelroNor.JSonAddFuncList) = Task.Run(Function() GEtAddFuncsJSON(ConfigId))
 				t.Wait(5000)
 				If t.IsCompleted Then
-					Dim result As WelroNor.JSonGewerkList = t.Result
+					res = t.Result.Table
+					WelroNor.ELDATIAAddFuncItem.AddFuncItems = res
 				End If
 			End If
 

@@ -73,7 +73,7 @@ Public Module mmath
     ''' </summary>
     Public Function IsCompInArea(OuterArea As Point3dCollection, InnerArea As Point3dCollection) As Boolean
         Dim solB As Boolean = True
-        For j = 0 To InnerArea.Count - 2
+        For j = 0 To InnerArea.Count - 1
             If PointInArea(InnerArea(j), OuterArea) = 1 AndAlso PointOnArea(OuterArea, InnerArea(j)) = False Then
             Else
                 solB = False

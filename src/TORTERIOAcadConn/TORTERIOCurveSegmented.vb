@@ -5,11 +5,11 @@ Namespace TORTERIOAcadConn
     Public Module TORTERIOCurveSegmented
 
         ''' <summary>
-        ''' The points along Crv from its start to its end, a closed curve ending at its start again:
-        ''' straight parts keep their vertices, arcs are divided into chords that stray at most
-        ''' MaxDeviation from the arc, none shorter than MinChord (so an arc shorter than MinChord
-        ''' keeps only its ends). Lines, arcs, circles and 2D polylines are walked as their
-        ''' lightweight polyline; a 3D polyline has straight parts only.
+        ''' The points along Crv from its start to its end, a closed curve's start not repeated at its
+        ''' end (its callers close the outline themselves): straight parts keep their vertices, arcs
+        ''' are divided into chords that stray at most MaxDeviation from the arc, none shorter than
+        ''' MinChord (so an arc shorter than MinChord keeps only its ends). Lines, arcs, circles and 2D
+        ''' polylines are walked as their lightweight polyline; a 3D polyline has straight parts only.
         ''' </summary>
         <Runtime.CompilerServices.Extension>
         Public Function CurveToPoints_SegArcsOnly(Crv As Curve, MaxDeviation As Double, MinChord As Double) As Point3dCollection
@@ -27,7 +27,6 @@ Namespace TORTERIOAcadConn
                 Pl = TORTERIOAcPLine.createLwPolyWCS(CType(Crv, Polyline2d))
             Else
                 Crv.GetStretchPoints(Res)
-                If Crv.Closed AndAlso Res.Count > 0 Then Res.Add(Res(0))
                 Return Res
             End If
             Dim N As Integer = Pl.NumberOfVertices
@@ -50,7 +49,7 @@ Namespace TORTERIOAcadConn
                         Res.Add(New Point3d(Cx + R * Math.Cos(A0 + Sweep * J / K), Cy + R * Math.Sin(A0 + Sweep * J / K), P1.Z))
                     Next
                 End If
-                Res.Add(P2)
+                If I + 1 < N Then Res.Add(P2)
             Next
             Return Res
         End Function

@@ -60,7 +60,8 @@ Namespace Bricscad.EditorInput
         ''' <summary>
         ''' The entities of model space and the layouts that fit every filter value: code 0 the DXF
         ''' type name, 8 the layer, 410 the space ("Model" or the layout's name), each a comma list
-        ''' of names with * and ? wildcards, case ignored. Status Error, and no set, when none fits.
+        ''' of names with * and ? wildcards (no list: no name), case ignored. Status Error, and no
+        ''' set, when none fits.
         ''' </summary>
         Public Function SelectAll(filter As SelectionFilter) As PromptSelectionResult
             Dim ids As New List(Of ObjectId)
@@ -84,7 +85,7 @@ Namespace Bricscad.EditorInput
                 Case DxfCode.LayoutName : name = space
                 Case Else : Throw New NotSupportedException("Selection filter code " & tv.TypeCode)
             End Select
-            Return CStr(tv.Value).Split(","c).Any(Function(p) Text.RegularExpressions.Regex.IsMatch(name, "^" & Text.RegularExpressions.Regex.Escape(p).Replace("\*", ".*").Replace("\?", ".") & "$", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline))
+            Return If(CStr(tv.Value), "").Split(","c).Any(Function(p) Text.RegularExpressions.Regex.IsMatch(name, "^" & Text.RegularExpressions.Regex.Escape(p).Replace("\*", ".*").Replace("\?", ".") & "$", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline))
         End Function
     End Class
 

@@ -288,6 +288,19 @@ Public Class DrawingTests
         Assert.Equal({"Mehrfachlabel in Fläche", "Mehrfachlabel in Fläche"}, node.Nodes.Cast(Of Windows.Forms.TreeNode).Select(Function(n) n.Text))
     End Sub
 
+    <Fact>
+    Public Sub Job10_AttributeTagTranslation()
+        Dim db As New Database(True, True), tr As Transaction = db.TransactionManager.StartTransaction
+        Dim br As BlockReference = Insert(db, BlockFile("RNR", "ALTNR=R7", "USE=Buero"), P(5, 5))
+        Dim trans As New Collection, ti As New ELDATIAAttTranslateItem("rnr", "altnr", "NR")
+        trans.Add(ti, ti.Key)
+        Assert.Equal({"R7", "Buero"}, {ELDATIAResultObj.getTranslatedAttValue(tr, br, "nr", trans), ELDATIAResultObj.getTranslatedAttValue(tr, br, "USE", trans)})
+        Assert.True(ELDATIAResultObj.setTranslatedAttValue(tr, br, "NR", "R8", trans))
+        Assert.Equal("R8", TORTERIOAcTools.BlockRefGetAttValue(tr, br.AttributeCollection, "ALTNR"))
+        Dim pt = CType(Build(db, br, Filter(1, "BLOCK", "BLOCK-ATTRIBUTNAME", "NR")).Single, ELDATIAResultPoint)
+        Assert.Equal("\nNR:R8\nUSE:Buero\n", pt.getAttributesSqlStr(tr, trans))
+    End Sub
+
     ''' <summary>A label of the room whose ID R101 sits in a text or in the attribute NR of block RNR.</summary>
     <Theory>
     <InlineData("<TEXTINHALT>", True)>

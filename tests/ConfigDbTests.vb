@@ -45,7 +45,6 @@ Public Class ConfigDbFixture
     End Sub
 End Class
 
-<Collection("ConfigDb")>
 Public Class ConfigDbTests
     Implements IClassFixture(Of ConfigDbFixture)
     Private ReadOnly F As ConfigDbFixture

@@ -357,7 +357,6 @@ Public Class DrawingTests
     End Sub
 End Class
 
-<Collection("ConfigDb")>
 Public Class DrawingXrefTests
     <Fact>
     Public Sub Job16_XrefDrawings()

@@ -47,7 +47,6 @@ End Class
 ''' Jobs 6, 7, 8 and 15, web side: the program checks the chosen .webdef file (which reads URL and
 ''' token), then reads through the web service.
 ''' </summary>
-<Collection("ConfigDb")>
 Public Class WebServiceTests
     Implements IClassFixture(Of WebServiceFixture)
     Private ReadOnly Svc As WebServiceFixture

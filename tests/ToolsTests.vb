@@ -16,6 +16,19 @@ Public Class ToolsTests
         Assert.False(MessagesErrOccured(MessagesLastID()))
     End Sub
 
+    <Fact>
+    Public Sub MessageWindowsInQuickSuccessionStayOpenWithoutWaiting()
+        For i As Integer = 1 To 4
+            Dim id As Long = MessagesLastID()
+            MessageAdd("window " & i, "test")
+            MessagesShow(id)
+        Next
+        Threading.Thread.Sleep(1500)
+        Dim shown As List(Of Windows.Forms.Form) = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(f) f.Controls(0).Text Like "*window # (test)").ToList
+        Assert.Equal({"window 1 (test)", "window 2 (test)", "window 3 (test)", "window 4 (test)"}, shown.Select(Function(f) f.Controls(0).Text.Substring(18)))
+        shown.ForEach(Sub(f) f.Invoke(Sub() f.Close()))
+    End Sub
+
     <Theory>
     <InlineData("R101", False, False, True)>
     <InlineData("r101", False, False, False)>

@@ -61,25 +61,53 @@ Namespace TORTERIOTools
         End Function
 
         ''' <summary>
-        ''' Shows the messages after ID in a window on its own thread and returns at once, so the
-        ''' caller goes on while the window stays open.
+        ''' Shows the messages after ID in a window and returns at once, so the caller goes on while
+        ''' the window stays open. All windows run on one UI thread, started on first use.
         ''' </summary>
         Public Shared Sub MessagesShow(ID As Long)
             Dim text As String = String.Join(vbCrLf, MessagesAfter(ID).Select(Function(m) m.ToString))
             If text.Length = 0 Then Exit Sub
-            Dim th As New Threading.Thread(
-                Sub()
-                    Try
+            Try
+                UiThread().BeginInvoke(New Action(
+                    Sub()
                         Dim frm As New System.Windows.Forms.Form With {.Text = "TORTERIO - Meldungen", .Width = 700, .Height = 300}
                         frm.Controls.Add(New System.Windows.Forms.TextBox With {.Multiline = True, .ReadOnly = True, .ScrollBars = System.Windows.Forms.ScrollBars.Both, .Dock = System.Windows.Forms.DockStyle.Fill, .Text = text})
-                        System.Windows.Forms.Application.Run(frm)
-                    Catch ex As Exception
-                        Console.Error.WriteLine(text)
-                    End Try
-                End Sub)
-            th.IsBackground = True
-            th.SetApartmentState(Threading.ApartmentState.STA)
-            th.Start()
+                        frm.Show()
+                    End Sub))
+            Catch ex As Exception
+                Console.Error.WriteLine(text)
+            End Try
         End Sub
+
+        Private Shared pUiThread As System.Windows.Forms.Control
+
+        ''' <summary>
+        ''' A hidden form on the message windows' UI thread, to hand them to; that thread's message loop
+        ''' runs without a main form.
+        ''' </summary>
+        Private Shared Function UiThread() As System.Windows.Forms.Control
+            SyncLock pMessages
+                If pUiThread Is Nothing Then
+                    Dim ready As New Threading.ManualResetEvent(False), failed As Exception = Nothing
+                    Dim th As New Threading.Thread(
+                        Sub()
+                            Try
+                                Dim hidden As New System.Windows.Forms.Form
+                                If hidden.Handle <> IntPtr.Zero Then pUiThread = hidden
+                            Catch ex As Exception
+                                failed = ex
+                            End Try
+                            ready.Set()
+                            If failed Is Nothing Then System.Windows.Forms.Application.Run()
+                        End Sub)
+                    th.IsBackground = True
+                    th.SetApartmentState(Threading.ApartmentState.STA)
+                    th.Start()
+                    ready.WaitOne()
+                    If failed IsNot Nothing Then Throw failed
+                End If
+                Return pUiThread
+            End SyncLock
+        End Function
     End Class
 End Namespace

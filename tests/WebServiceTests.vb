@@ -73,6 +73,8 @@ Public Class WebServiceTests
         ' 12 belongs to config 2, 13 names no trade; init gives the type: 3 room/area, 1 point.
         Assert.Equal({"11 RAUM 3 Raum/Flaeche", "10 TUER 1 Tuer/Nummer"},
                      ELDATIAConfigDb.getGewerkItems(1).Select(Function(g) g.CfgID & " " & g.ImportGeomLayerNames & " " & g.GewerkType & " " & g.getErrHypLnkStr))
+        ' OBJECT_IDLAYER is NULL: the item keeps its "", and the trade's select filter takes it.
+        Assert.Equal("", New WelroNor.ELDATIASelectFilter(ELDATIAConfigDb.getGewerkItems(1)(0)).pLabelLayerNames)
     End Sub
 
     <Fact>

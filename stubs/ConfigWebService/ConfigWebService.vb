@@ -55,7 +55,8 @@ Module Program
 	End Sub
 
 	''' <summary>
-	''' Runs the query on the database file and returns its rows as {"table":[{column: value}]}.
+	''' Runs the query on the database file and returns its rows as {"table":[{column: value}]}; a
+	''' NULL column is left out, so the classes' own defaults stand.
 	''' </summary>
 	Private Function ReadTable(dbFile As String, sql As String, id As String) As String
 		Dim rows As New List(Of Dictionary(Of String, Object))
@@ -67,7 +68,7 @@ Module Program
 				While rd.Read()
 					Dim row As New Dictionary(Of String, Object)
 					For i As Integer = 0 To rd.FieldCount - 1
-						row(rd.GetName(i)) = rd.GetValue(i)
+						If Not rd.IsDBNull(i) Then row(rd.GetName(i)) = rd.GetValue(i)
 					Next
 					rows.Add(row)
 				End While

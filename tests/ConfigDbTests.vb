@@ -192,6 +192,7 @@ Public Class ConfigDbTests
         Assert.Equal("vO'K?e", C.RunSkalar(joined))
         Assert.True(C.RunNonQuery("UPDATE %SCHEMA%T_ITEMS_LINE SET FMS_EDIT = NULL"))
         Assert.Equal("vO'K?", C.RunSkalar(joined))
+        Assert.Equal("O'K?/12", C.RunSkalar("SELECT DWG_NAME " & op & " '/' " & op & " CAST(GEWERK_ID AS VARCHAR(10)) FROM %SCHEMA%T_ITEMS_LINE WHERE GEWERK_ID = 12"))
         Dim id As Long = MessagesLastID()
         Assert.False(C.RunNonQuery("UPDATE %SCHEMA%T_NONE SET X = 1"))
         Assert.Null(C.RunQuery("SELECT * FROM %SCHEMA%T_NONE"))

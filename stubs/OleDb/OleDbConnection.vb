@@ -82,8 +82,9 @@ Namespace Global.System.Data.OleDb
 		''' Drops SQL Server's leading "set concat_null_yields_null off" line; SELECT TOP n becomes
 		''' LIMIT n; ? marks become @p1, @p2, ...; the concatenation operator (&amp; in Access; in SQL
 		''' Server + next to a string literal or after such a join) becomes ||, a NULL name operand
-		''' counted as ''; on PostgreSQL [Name] becomes "name" (SQLite reads [..] itself; both fold
-		''' unquoted names, as SQL Server ignores their case).
+		''' counted as '' (a function name, followed by its opening bracket, stays bare); on
+		''' PostgreSQL [Name] becomes "name" (SQLite reads [..] itself; both fold unquoted names, as
+		''' SQL Server ignores their case).
 		''' </summary>
 		Private Function Translate(sql As String) As String
 			sql = Regex.Replace(sql, "^\s*set\s+concat_null_yields_null\s+off\s*\n", "", RegexOptions.IgnoreCase)
@@ -91,7 +92,7 @@ Namespace Global.System.Data.OleDb
 			If top.Success Then sql = top.Groups(1).Value & sql.Substring(top.Length) & " LIMIT " & top.Groups(2).Value
 
 			Dim t As List(Of String) = (From m As Match In Tokens.Matches(sql) Select m.Value).ToList
-			Dim isName = Function(k As Integer) k >= 0 AndAlso k < t.Count AndAlso Regex.IsMatch(t(k), "^" & NamePattern & "$")
+			Dim isName = Function(k As Integer) k >= 0 AndAlso k < t.Count AndAlso Regex.IsMatch(t(k), "^" & NamePattern & "$") AndAlso Not String.Concat(t.Skip(k + 1)).TrimStart.StartsWith("(")
 			Dim isLiteral = Function(k As Integer) k >= 0 AndAlso k < t.Count AndAlso t(k).StartsWith("'")
 			Dim marks As Integer = 0, lastJoined As Integer = -1
 			For i As Integer = 0 To t.Count - 1

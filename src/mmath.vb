@@ -134,11 +134,13 @@ Public Module mmath
             Dim iang1 As Double = AngleFromXAxis(InnerPoly(iIn), InnerPoly(CountDown(iIn, InnerPoly.Count)))
             Dim iang2 As Double = AngleFromXAxis(InnerPoly(iIn), InnerPoly(CountUp(iIn, InnerPoly.Count)))
 
-            Dim minDif As Double = Math.Abs(oang1 - iang1)
-            Dim maxDif As Double = Math.Abs(oang2 - iang2)
+            ' Two directions differ by the smaller angle between them: 352° and 8° are 16° apart.
+            Dim angDif = Function(a As Double, b As Double) Math.Min(Math.Abs(a - b), PI2 - Math.Abs(a - b))
+            Dim minDif As Double = angDif(oang1, iang1)
+            Dim maxDif As Double = angDif(oang2, iang2)
 
-            Dim minDif2 As Double = Math.Abs(oang1 - iang2)
-            Dim maxDif2 As Double = Math.Abs(oang2 - iang1)
+            Dim minDif2 As Double = angDif(oang1, iang2)
+            Dim maxDif2 As Double = angDif(oang2, iang1)
 
             ' The inner ring is reversed when its edges at the bridge vertex point the same way as
             ' the outer ring's in matching order, so the joined outline runs round the hole
@@ -461,8 +463,8 @@ Public Module mmath
 
 
     ''' <summary>
-    ''' For each curve, largest area first, that fully contains others, builds one polyline joined
-    ''' to each directly contained curve. Curves with nothing inside yield no polyline. Any
+    ''' For each curve, largest area first, that fully contains others, builds one closed polyline
+    ''' joined to each directly contained curve. Curves with nothing inside yield no polyline. Any
     ''' exception returns the input collection unchanged.
     ''' </summary>
     Public Function GenIslands(ents As DBObjectCollection) As DBObjectCollection
@@ -509,7 +511,7 @@ Public Module mmath
                         tCActual.RemoveAt(0)
                     End While
                     allCurves.RemoveAt(0)
-                    Dim tPoly As New Polyline(polyP.Count)
+                    Dim tPoly As New Polyline(polyP.Count) With {.Closed = True}
                     For i = 0 To polyP.Count - 1
                         tPoly.AddVertexAt(i, New Point2d(polyP(i).X, polyP(i).Y), 0.0, 0.0, 0.0)
                     Next

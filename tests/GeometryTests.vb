@@ -111,6 +111,9 @@ Public Class GeometryTests
         Assert.Equal(10, res.Count)
         Assert.Equal(96, Shoelace(res), 9)
         Assert.Equal(first, hole(1))
+        ' Its edges at the bridge vertex on both sides of +X (at 352.9° and 92.9°, the outline's at 0° and 90°).
+        Dim straddling As Point3dCollection = If(holeClockwise, Pts(2, 2, 1.8, 6, 6, 6, 6, 1.5), Pts(2, 2, 6, 1.5, 6, 6, 1.8, 6))
+        Assert.Equal(82.6, Shoelace(mmath.CombinePolys(Pts(0, 0, 10, 0, 10, 10, 0, 10), straddling)), 9)
         Dim outer As Point3dCollection = Pts(0, 0, 1, 0, 1, 1)
         Assert.Same(outer, mmath.CombinePolys(outer, New Point3dCollection))
     End Sub
@@ -124,6 +127,11 @@ Public Class GeometryTests
         Add(db, "0", ents)
         Dim res As DBObjectCollection = mmath.GenIslands(New DBObjectCollection From {ents(0), ents(1), ents(2), ents(3)})
         Assert.Equal({64.0, 35.0}, res.Cast(Of Polyline).Select(Function(x) Math.Round(x.Area, 9)))
+        Assert.All(res.Cast(Of Polyline), Sub(x) Assert.True(x.Closed))
+        Dim room As Polyline = sq(0, 10), column As New Circle(New Point3d(5, 5, 0), 2)
+        Add(db, "0", room, column)
+        res = mmath.GenIslands(New DBObjectCollection From {room, column})
+        Assert.Equal(100 - 4 * Math.PI, CType(res(0), Polyline).Area, 2)
     End Sub
 
     <Fact>

@@ -81,9 +81,16 @@ Public Class ConfigDbTests
         Assert.Equal("", C.getOleConnectionString(Path.ChangeExtension(mdb, "missing.mdb")))
     End Sub
 
+    ''' <summary>
+    ''' Under Mono, windows of two threads share one X11 caret and may crash the process: no message
+    ''' window (on its own UI thread) is open while the dialog (on the caller's) is.
+    ''' </summary>
     <Fact>
-    Public Sub Job5_RefusedFileOpensDialog()
-        F.Use("bad.mdb")
+    Public Sub Job5_MissingFileOpensDialog()
+        For Each frm As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList
+            frm.Invoke(Sub() frm.Close())
+        Next
+        F.Use("missing.mdb")
         Dim title As String = Nothing
         Dim closer As New Threading.Thread(
             Sub()

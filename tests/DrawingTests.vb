@@ -153,6 +153,10 @@ Public Class DrawingTests
         Assert.Equal("plan.dwg", pt.getAcadFileName)
         Assert.Equal("&h" & Hex(pt.pEldatiaEntID.Handle.Value), pt.AcadHandle)
         Assert.Equal(P(5, 5), pt.getExtents(tr).MaxPoint)
+        ' A label block's extents with its attribute texts, then its own: each mode computes its own.
+        Dim lbl As New ELDATIAResultLabel(br.ObjectId, br.ObjectId, 5, 1, "", True, Matrix3d.Identity)
+        Assert.NotEqual(br.GeometricExtents, lbl.getExtents(tr, True))
+        Assert.Equal(br.GeometricExtents, lbl.getExtents(tr))
     End Sub
 
     <Fact>
@@ -291,7 +295,7 @@ Public Class DrawingTests
     <Fact>
     Public Sub Job10_AttributeTagTranslation()
         Dim db As New Database(True, True), tr As Transaction = db.TransactionManager.StartTransaction
-        Dim br As BlockReference = Insert(db, BlockFile("RNR", "ALTNR=R7", "USE=Buero"), P(5, 5))
+        Dim br As BlockReference = Insert(db, BlockFile("RNR", "ALTNR=R7", "Use=Buero"), P(5, 5))
         Dim trans As New Collection, ti As New ELDATIAAttTranslateItem("rnr", "altnr", "NR")
         trans.Add(ti, ti.Key)
         Assert.Equal({"R7", "Buero"}, {ELDATIAResultObj.getTranslatedAttValue(tr, br, "nr", trans), ELDATIAResultObj.getTranslatedAttValue(tr, br, "USE", trans)})
@@ -299,6 +303,8 @@ Public Class DrawingTests
         Assert.Equal("R8", TORTERIOAcTools.BlockRefGetAttValue(tr, br.AttributeCollection, "ALTNR"))
         Dim pt = CType(Build(db, br, Filter(1, "BLOCK", "BLOCK-ATTRIBUTNAME", "NR")).Single, ELDATIAResultPoint)
         Assert.Equal("\nNR:R8\nUSE:Buero\n", pt.getAttributesSqlStr(tr, trans))
+        ' Without translations (a new result: attributes are read once) the tags are cleaned the same way.
+        Assert.Equal("\nALTNR:R8\nUSE:Buero\n", New ELDATIAResultLabel(br.ObjectId, br.ObjectId, 5, 1, "", True, Matrix3d.Identity).getAttributesSqlStr(tr, Nothing))
     End Sub
 
     ''' <summary>A label of the room whose ID R101 sits in a text or in the attribute NR of block RNR.</summary>

@@ -1439,6 +1439,7 @@ Partial Public Class WelroNor
                 (pExtents.MinPoint.Y > pExtents.MaxPoint.Y)) OrElse _
                (pExtents.MinPoint.X = 0 AndAlso pExtents.MinPoint.Y = 0) Then
                 Dim ELDATIAEnt As Entity = TORTERIOAcTools.getObjectByObjectID(TrAct, pEldatiaEntID, OpenMode.ForRead)
+                pExtentsCalculatedWithText = IncludeTextExtents
                 If IncludeTextExtents Then
 
                     Dim startPt As Point3d
@@ -2434,7 +2435,7 @@ Partial Public Class WelroNor
                BlockName.Trim.Length = 0 OrElse _
                AttTransColl Is Nothing OrElse _
                AttTransColl.Count = 0 Then
-                pNameTranslated = Name
+                pNameTranslated = pNameOrig
                 pValue = Value.Replace("'", "")
             Else
                 Dim TestStr As String = ELDATIAAttTranslateItem.getSearchKey(BlockName, Name)

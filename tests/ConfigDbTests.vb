@@ -81,24 +81,28 @@ Public Class ConfigDbTests
         Assert.Equal("", C.getOleConnectionString(Path.ChangeExtension(mdb, "missing.mdb")))
     End Sub
 
+    Private Shared Function OpenForms() As List(Of Windows.Forms.Form)
+        Return Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList
+    End Function
+
     ''' <summary>
-    ''' Under Mono, windows of two threads share one X11 caret and may crash the process: no message
-    ''' window (on its own UI thread) is open while the dialog (on the caller's) is.
+    ''' A refused file: the window with its errors opens, then the dialog, and the window is still
+    ''' there after the dialog. All of them run on the library's one UI thread.
     ''' </summary>
     <Fact>
-    Public Sub Job5_MissingFileOpensDialog()
-        For Each frm As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList
+    Public Sub Job5_RefusedFileOpensDialog()
+        For Each frm As Windows.Forms.Form In OpenForms()
             frm.Invoke(Sub() frm.Close())
         Next
-        F.Use("missing.mdb")
-        Dim title As String = Nothing
+        F.Use("bad.mdb")
+        Dim atDialog As String() = Nothing
         Dim closer As New Threading.Thread(
             Sub()
                 For i As Integer = 1 To 300
                     Threading.Thread.Sleep(100)
                     Try
-                        For Each frm As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList
-                            If frm.Text.StartsWith("ELDATIA-ConfigDatenbank") Then title = frm.Text : frm.Invoke(Sub() frm.Close()) : Exit Sub
+                        For Each frm As Windows.Forms.Form In OpenForms()
+                            If frm.Text.StartsWith("ELDATIA-ConfigDatenbank") Then atDialog = frm.Invoke(Function() OpenForms.Select(Function(x) x.Text & If(x.InvokeRequired, " (other UI thread)", "")).ToArray) : frm.Invoke(Sub() frm.Close()) : Exit Sub
                         Next
                     Catch ex As InvalidOperationException
                     End Try
@@ -107,7 +111,9 @@ Public Class ConfigDbTests
         closer.Start()
         Assert.Equal("", C.getFullFilenameChecked(True))
         closer.Join()
-        Assert.Equal("ELDATIA-ConfigDatenbank auswählen", title)
+        Assert.Equal({"TORTERIO - Meldungen", "ELDATIA-ConfigDatenbank auswählen"}, atDialog)
+        Dim errWindow As Windows.Forms.Form = OpenForms()(0)
+        Assert.Contains("T_CHECKATTRIBUTEVALUES", errWindow.Invoke(Function() errWindow.Controls(0).Text))
     End Sub
 
     <Theory, InlineData("cfg.mdb"), InlineData("cfg.sqldef")>

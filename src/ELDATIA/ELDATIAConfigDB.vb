@@ -909,7 +909,7 @@ Partial Public Class ELDATIAConfigDb
 			MdbFileDlg.Filter = "MS-SQL Server Verbindung (*.sqldef)|*.sqldef|Direkte Webverbindung (*.webdef)|*.webdef|MS-AccessDatei (*.mdb)|*.mdb"
 			MdbFileDlg.InitialDirectory = (ELDATIAConfigDB.ELDATIAConfig_TORTERIOAcadAppsBase & "\ELDATIA\ConfigDB").Replace("\\", "\")
 			MdbFileDlg.Title = "ELDATIA-ConfigDatenbank auswählen"
-			Dim dlgres As System.Windows.Forms.DialogResult = MdbFileDlg.ShowDialog
+			Dim dlgres As System.Windows.Forms.DialogResult = TORTERIOMessaging.UiThread().Invoke(New Func(Of System.Windows.Forms.DialogResult)(AddressOf MdbFileDlg.ShowDialog))
 
 			If dlgres = System.Windows.Forms.DialogResult.OK Then
 				res = MdbFileDlg.FileName

@@ -82,10 +82,10 @@ Namespace TORTERIOTools
         Private Shared pUiThread As System.Windows.Forms.Control
 
         ''' <summary>
-        ''' A hidden form on the message windows' UI thread, to hand them to; that thread's message loop
-        ''' runs without a main form.
+        ''' A hidden form on the library's UI thread, to hand its windows to (the message windows and the
+        ''' config file dialog); that thread's message loop runs without a main form.
         ''' </summary>
-        Private Shared Function UiThread() As System.Windows.Forms.Control
+        Friend Shared Function UiThread() As System.Windows.Forms.Control
             SyncLock pMessages
                 If pUiThread Is Nothing Then
                     Dim ready As New Threading.ManualResetEvent(False), failed As Exception = Nothing

@@ -85,16 +85,12 @@ Public Class ConfigDbTests
         Return Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList
     End Function
 
-    ''' <summary>
-    ''' A refused file: the window with its errors opens, then the dialog, and the window is still
-    ''' there after the dialog. All of them run on the library's one UI thread.
-    ''' </summary>
-    <Fact>
-    Public Sub Job5_RefusedFileOpensDialog()
+    ''' <summary>The windows open (their titles, in order) when the configured file is File and the dialog shows; it is closed at once.</summary>
+    Private Shared Function WindowsAtDialog(file As String) As String()
         For Each frm As Windows.Forms.Form In OpenForms()
             frm.Invoke(Sub() frm.Close())
         Next
-        F.Use("bad.mdb")
+        C.ELDATIAConfig_MdbFullFileName = file
         Dim atDialog As String() = Nothing
         Dim closer As New Threading.Thread(
             Sub()
@@ -111,9 +107,20 @@ Public Class ConfigDbTests
         closer.Start()
         Assert.Equal("", C.getFullFilenameChecked(True))
         closer.Join()
-        Assert.Equal({"TORTERIO - Meldungen", "ELDATIA-ConfigDatenbank auswählen"}, atDialog)
+        Return atDialog
+    End Function
+
+    ''' <summary>
+    ''' A refused file: the window with its errors opens, then the dialog, and the window is still
+    ''' there after the dialog. All of them run on the library's one UI thread. No file configured:
+    ''' the dialog opens.
+    ''' </summary>
+    <Fact>
+    Public Sub Job5_RefusedFileOpensDialog()
+        Assert.Equal({"TORTERIO - Meldungen", "ELDATIA-ConfigDatenbank auswählen"}, WindowsAtDialog(F.Use("bad.mdb")))
         Dim errWindow As Windows.Forms.Form = OpenForms()(0)
         Assert.Contains("T_CHECKATTRIBUTEVALUES", errWindow.Invoke(Function() errWindow.Controls(0).Text))
+        Assert.Contains("ELDATIA-ConfigDatenbank auswählen", WindowsAtDialog(Nothing))
     End Sub
 
     <Theory, InlineData("cfg.mdb"), InlineData("cfg.sqldef")>

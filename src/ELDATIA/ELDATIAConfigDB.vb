@@ -76,8 +76,9 @@ Partial Public Class ELDATIAConfigDb
 			'Remove Variables
 			dbFileName = Replace(ELDATIAConfig_MDBFullFileName, "<TORTERIOAcadAppsPath>", ELDATIAConfig_TORTERIOAcadAppsBase, Compare:=CompareMethod.Text)
 			' Joining the base path with the rest can leave a doubled backslash, for example a
-			' base ending in "\" followed by "\ELDATIA". This collapses it.
-			dbFileName = Replace(dbFileName, "\\", "\", Compare:=CompareMethod.Text)
+			' base ending in "\" followed by "\ELDATIA". This collapses it, past the first character,
+			' so the leading "\\" of a network (UNC) path stays.
+			dbFileName = Left(dbFileName, 1) & Replace(Mid(dbFileName, 2), "\\", "\", Compare:=CompareMethod.Text)
 
 			While True
 				If dbFileName IsNot Nothing AndAlso My.Computer.FileSystem.FileExists(dbFileName) AndAlso (dbFileName.EndsWith(".accdb", StringComparison.CurrentCultureIgnoreCase) OrElse dbFileName.EndsWith(".mdb", StringComparison.CurrentCultureIgnoreCase) OrElse dbFileName.EndsWith(".sqldef", StringComparison.CurrentCultureIgnoreCase)) Then
@@ -88,7 +89,7 @@ Partial Public Class ELDATIAConfigDb
 							res = dbFileName
 						End If
 					End If
-				ElseIf dbFileName.EndsWith(".webdef", StringComparison.CurrentCultureIgnoreCase) Then
+				ElseIf dbFileName IsNot Nothing AndAlso dbFileName.EndsWith(".webdef", StringComparison.CurrentCultureIgnoreCase) Then
 					getOleConnectionString(dbFileName)
 					res = dbFileName
 				Else
@@ -479,9 +480,9 @@ Partial Public Class ELDATIAConfigDb
 	Private Shared pLastPositiveCheckedConnectionString As String = ""
 	''' <summary>
 	''' Opens the connection and reads TOP 1 from every table in WelroNor.ELDATIATablesCheckArr. Any
-	''' failing query jumps to the outer Catch, which returns False. checkPos starts at -1, so it
-	''' reaches GetUpperBound(0) only after every table succeeded. For example, with five tables it
-	''' ends at 4.
+	''' failing query jumps to the outer Catch, which closes the connection and returns False.
+	''' checkPos starts at -1, so it reaches GetUpperBound(0) only after every table succeeded. For
+	''' example, with five tables it ends at 4.
 	''' </summary>
 	Private Shared Function evalMdbStructure(ByRef DbConn As System.Data.OleDb.OleDbConnection, dbFileName As String) As Boolean
 
@@ -537,6 +538,7 @@ Partial Public Class ELDATIAConfigDb
 			End If
 		Catch ex As Exception
 			MessageAdd("Unbekannter Fehler bei Prüfung der ELDATIA-Datenbankstruktur, ConnectionString:" & vbCrLf & DbConStr & vbCrLf & "(" & MsgSqlCommand & ")", "TORTERIO.ELDATIA.ELDATIAConfigDb.evalMdbStructure", ex)
+			DbConn.Close()
 		End Try
 		Return res
 	End Function
@@ -1028,17 +1030,22 @@ Partial Public Class ELDATIAConfigDb
 		Next
 	End Sub
 	''' <summary>
-	''' Expects XrefDbs to be set and every entry to hold a Database. Run CommitAllXRefTa first so
-	''' the changes are in the databases. Each file is deleted and then written again in its
-	''' original DWG version.
+	''' Expects XrefDbs to be set; entries without a Database (file missing) are skipped. Run
+	''' CommitAllXRefTa first so the changes are in the databases. Each file is copied to
+	''' "file.bak", deleted and then written again in its original DWG version; the copy is deleted
+	''' once the file is written, so a failed save leaves the drawing in the copy.
 	''' </summary>
 	Public Shared Sub SaveAllXRefs()
 
 		For Each xrefInfo As KeyValuePair(Of String, Dictionary(Of String, XrefConnection)) In XrefDbs
 			If xrefInfo.Value IsNot Nothing Then
 				For Each xrefName As KeyValuePair(Of String, XrefConnection) In xrefInfo.Value
-					System.IO.File.Delete(xrefName.Value.Database.Filename)
-					xrefName.Value.Database.SaveAs(xrefName.Value.Database.Filename, xrefName.Value.Database.OriginalFileVersion)
+					If xrefName.Value IsNot Nothing AndAlso xrefName.Value.Database IsNot Nothing Then
+						System.IO.File.Copy(xrefName.Value.Database.Filename, xrefName.Value.Database.Filename & ".bak", True)
+						System.IO.File.Delete(xrefName.Value.Database.Filename)
+						xrefName.Value.Database.SaveAs(xrefName.Value.Database.Filename, xrefName.Value.Database.OriginalFileVersion)
+						System.IO.File.Delete(xrefName.Value.Database.Filename & ".bak")
+					End If
 				Next
 			End If
 		Next

@@ -1096,7 +1096,8 @@ Partial Public Class WelroNor
                 Case GetType(Hatch).ToString
                     Dim Area As Double = 0.0
                     Try
-                        ' Reading Area can throw for defective hatches; Area then stays 0.
+                        ' Reading Area can throw for defective hatches; Area then stays 0, and the
+                        ' zero-area message below does not replace this error.
                         Area = CType(Ent, Hatch).Area
                     Catch ex As Exception
                         errDesc = "AutoCAD-Schraffur mit AutoCAD-internem Flächenberechnungsfehler 'FLÄCHE' " & _
@@ -1118,7 +1119,7 @@ Partial Public Class WelroNor
                                 DBObjColl.RemoveAt(0)
                             End While
                         End If
-                    Else
+                    ElseIf errDesc = "" Then
                         errDesc = "AutoCAD-Schraffur mit Fläche = 0 für Objekttyp 'FLÄCHE' " & _
                                   "(Handle: &h" & Hex(Ent.Handle.Value) & ") kann nicht übernommen werden"
                     End If
@@ -1646,6 +1647,8 @@ Partial Public Class WelroNor
                                         "TORTERIO.ELDATIA.WelroNor.isInsidePolygon", ex, _
                                         TORTERIOMessaging.MsgTypes.Verbose, False, Nothing)
             Finally
+                ' The 3D polyline is in no database, so it is disposed here.
+                If pl3d IsNot Nothing Then pl3d.Dispose()
 
             End Try
             Return RetVal

@@ -76,8 +76,9 @@ Partial Public Class ELDATIAConfigDb
 			'Remove Variables
 			dbFileName = Replace(ELDATIAConfig_MDBFullFileName, "<TORTERIOAcadAppsPath>", ELDATIAConfig_TORTERIOAcadAppsBase, Compare:=CompareMethod.Text)
 			' Joining the base path with the rest can leave a doubled backslash, for example a
-			' base ending in "\" followed by "\ELDATIA". This collapses it, past the first character,
-			' so the leading "\\" of a network (UNC) path stays.
+			' base ending in "\" followed by "\ELDATIA". This collapses it past the first character, so
+			' the leading "\\" of a network (UNC) path stays. No configured name gives "", so the
+			' dialog below is still offered.
 			dbFileName = Left(dbFileName, 1) & Replace(Mid(dbFileName, 2), "\\", "\", Compare:=CompareMethod.Text)
 
 			While True
@@ -89,7 +90,7 @@ Partial Public Class ELDATIAConfigDb
 							res = dbFileName
 						End If
 					End If
-				ElseIf dbFileName IsNot Nothing AndAlso dbFileName.EndsWith(".webdef", StringComparison.CurrentCultureIgnoreCase) Then
+				ElseIf dbFileName.EndsWith(".webdef", StringComparison.CurrentCultureIgnoreCase) Then
 					getOleConnectionString(dbFileName)
 					res = dbFileName
 				Else

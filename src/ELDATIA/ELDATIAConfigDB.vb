@@ -910,7 +910,7 @@ Partial Public Class ELDATIAConfigDb
 			Dim MdbFileDlg As System.Windows.Forms.FileDialog = New System.Windows.Forms.OpenFileDialog
 			MdbFileDlg.CheckFileExists = True
 			MdbFileDlg.Filter = "MS-SQL Server Verbindung (*.sqldef)|*.sqldef|Direkte Webverbindung (*.webdef)|*.webdef|MS-AccessDatei (*.mdb)|*.mdb"
-			MdbFileDlg.InitialDirectory = (ELDATIAConfigDB.ELDATIAConfig_TORTERIOAcadAppsBase & "\ELDATIA\ConfigDB").Replace("\\", "\")
+			MdbFileDlg.InitialDirectory = Left(ELDATIAConfigDB.ELDATIAConfig_TORTERIOAcadAppsBase, 1) & (Mid(ELDATIAConfigDB.ELDATIAConfig_TORTERIOAcadAppsBase, 2) & "\ELDATIA\ConfigDB").Replace("\\", "\")
 			MdbFileDlg.Title = "ELDATIA-ConfigDatenbank auswählen"
 			Dim dlgres As System.Windows.Forms.DialogResult = TORTERIOMessaging.UiThread().Invoke(New Func(Of System.Windows.Forms.DialogResult)(AddressOf MdbFileDlg.ShowDialog))
 

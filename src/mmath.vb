@@ -65,7 +65,7 @@ Public Module mmath
     ''' </summary>
     Public Function PointInOnArea(tPoint As Point3d, Vertizes As Point3dCollection) As Boolean
 
-        Return IIf(PointInArea(tPoint, Vertizes) = 1 OrElse PointOnArea(Vertizes, tPoint), 1, 0)
+        Return PointInArea(tPoint, Vertizes) = 1 OrElse PointOnArea(Vertizes, tPoint)
 
     End Function
     ''' <summary>
@@ -234,7 +234,6 @@ Public Module mmath
         Dim Q, N, s, t As Double
         Dim skip1, skip2 As Boolean
 
-        Dim Insct As Boolean = False
         ' A first line within 0.001 of vertical is solved through Y instead, avoiding division by
         ' a tiny X difference.
         If Math.Abs(g12.X - g11.X) > 0.001 Then
@@ -274,7 +273,6 @@ Public Module mmath
             Y = g11.Y + (g12.Y - g11.Y) * s
 
             rpnt = New Point3d(X, Y, 0.0)
-            Insct = True
         Else
         End If
 
@@ -301,8 +299,7 @@ Public Module mmath
             End If
             angleSum += Diff
         Next
-        Dim d = FirstAngle - LastAngle
-        Dim tAngle As Double = d
+        Dim tAngle As Double = FirstAngle - LastAngle
         If tAngle <= PINeg Then
             tAngle += PI2
         ElseIf tAngle > Math.PI Then
@@ -343,8 +340,7 @@ Public Module mmath
         Next
         ' Closing step back to the first vertex; it is 0 when the list repeats its first point at
         ' the end.
-        Dim d = FirstAngle - LastAngle
-        Dim tAngle As Double = d
+        Dim tAngle As Double = FirstAngle - LastAngle
         If tAngle <= PINeg Then
             tAngle += PI2
         ElseIf tAngle > Math.PI Then
@@ -367,7 +363,7 @@ Public Module mmath
     ''' </summary>
     Public Function PointOnArea(ByRef tArea As Point3dCollection, ByRef tPnt As Point3d) As Boolean
         Dim solb As Boolean = False
-        Dim p1, p2, vPoint, pnt As Point3d
+        Dim p1, p2, vPoint As Point3d
         For i = 0 To tArea.Count - 2
             p1 = tArea(i)
             p2 = tArea(i + 1)
@@ -456,7 +452,6 @@ Public Module mmath
         Return False
     End Function
     Public Function CmpPoint(Pnt1 As Point3d, Pnt2 As Point3d) As Boolean
-        Dim Tol As Double = Tolerance
         Dim dist As Double = GetDist2d(Pnt1, Pnt2)
         Return (dist < Tolerance)
     End Function
@@ -494,11 +489,11 @@ Public Module mmath
                     ' Keeps only curves not inside another candidate, so nesting is resolved one
                     ' level at a time.
                     For Each tICurve In inCurves
-                        Dim isCntained As Boolean = False
+                        Dim isContained As Boolean = False
                         For Each tIC2 In inCurves
-                            If (tIC2.oricurve.ObjectId <> tICurve.oricurve.ObjectId) AndAlso IsCompInArea(tIC2.Points, tICurve.Points) Then isCntained = True : Exit For
+                            If (tIC2.oricurve.ObjectId <> tICurve.oricurve.ObjectId) AndAlso IsCompInArea(tIC2.Points, tICurve.Points) Then isContained = True : Exit For
                         Next
-                        If isCntained = False Then tCActual.Add(tICurve)
+                        If isContained = False Then tCActual.Add(tICurve)
                     Next
                     Dim polyP As Point3dCollection = tC.Points
                     colCurves = New List(Of TORTERIOCurve)

@@ -74,7 +74,7 @@ Partial Public Class ELDATIAConfigDb
 		Dim MessageId As Long = TORTERIOMessaging.MessagesLastID()
 		Try
 			'Remove Variables
-			dbFileName = Replace(ELDATIAConfig_MDBFullFileName, "<TORTERIOAcadAppsPath>", ELDATIAConfig_TORTERIOAcadAppsBase, Compare:=CompareMethod.Text)
+			dbFileName = Replace(ELDATIAConfig_MdbFullFileName, "<TORTERIOAcadAppsPath>", ELDATIAConfig_TORTERIOAcadAppsBase, Compare:=CompareMethod.Text)
 			' Joining the base path with the rest can leave a doubled backslash, for example a
 			' base ending in "\" followed by "\ELDATIA". This collapses it past the first character, so
 			' the leading "\\" of a network (UNC) path stays. No configured name gives "", so the
@@ -107,7 +107,7 @@ Partial Public Class ELDATIAConfigDb
 
 					'Request Dialog
 					MessageId = MessagesLastID()
-					dbFileName = ELDATIAConfigDB.selectEldatiaMdbViaDialog()
+					dbFileName = ELDATIAConfigDb.selectEldatiaMdbViaDialog()
 					If dbFileName Is Nothing OrElse dbFileName.Length <= 0 Then
 						Exit While
 					End If
@@ -142,7 +142,7 @@ Partial Public Class ELDATIAConfigDb
 		Dim res As New List(Of WelroNor.ELDATIAConfigItem)
 
 		Dim DbConn As System.Data.OleDb.OleDbConnection = Nothing
-		Dim dbName As String = ELDATIAConfigDB.ELDATIAConfig_MDBFullFileName
+		Dim dbName As String = ELDATIAConfigDb.ELDATIAConfig_MdbFullFileName
 		Try
 
 			If Not dbName.EndsWith(".webdef", StringComparison.CurrentCultureIgnoreCase) Then
@@ -299,16 +299,15 @@ Partial Public Class ELDATIAConfigDb
 			If pCurDbType = DBType.SQLServer Then
 				' DWG_NAME is compared in upper case. Single quotes in the name are doubled so the
 				' literal stays intact.
-				WhereCondition = "(END_DATE = '30001231') AND (DWG_NAME = '" & DwgFileName.ToUpper.Replace("'", "''") & "')"
+				WhereCondition = "(END_DATE = '" & EndDateTemp & "') AND (DWG_NAME = '" & DwgFileName.ToUpper.Replace("'", "''") & "')"
 			Else
-				WhereCondition = "(END_DATE = '30001231') AND (DWG_NAME = '" & DwgFileName.ToUpper.Replace("'", "''") & "')"
+				WhereCondition = "(END_DATE = '" & EndDateTemp & "') AND (DWG_NAME = '" & DwgFileName.ToUpper.Replace("'", "''") & "')"
 			End If
 
 			For Each GewerkItem As WelroNor.ELDATIAGewerkItem In GewerkItems
 				Dim GewerkID As Integer = GewerkItem.GewerkID
 				Dim GewerkWhere As String = WhereCondition & " AND (GEWERK_ID = " & GewerkID & ")"
 				Dim dbtblName As String = GewerkItem.getDataTableName
-				Dim GeometryItemId As Integer = -1
 				Try
 					Dim SqlCmdGewerkTable As String = "UPDATE " & dbtblName & " SET END_DATE='" & CurDate & "' WHERE " & GewerkWhere & " AND FMS_EDIT IS NULL"
 					Dim SqlCmdGeometryTable As String = "UPDATE " & WelroNor.ELDATIADataTableNames(4) & " SET END_DATE='" & CurDate & "' WHERE " & GewerkWhere
@@ -356,7 +355,6 @@ Partial Public Class ELDATIAConfigDb
 				Dim GewerkID As Integer = GewerkItem.GewerkID
 				Dim GewerkWhere As String = WhereCondition & " AND (GEWERK_ID = " & GewerkID & ")"
 				Dim dbtblName As String = GewerkItem.getDataTableName
-				Dim GeometryItemId As Integer = -1
 				Try
 
 					Dim SqlCmdGewerkTable As String = "UPDATE " & dbtblName & " SET END_DATE='" & CurDate & "' WHERE " & GewerkWhere & " AND FMS_EDIT IS NULL"
@@ -511,7 +509,6 @@ Partial Public Class ELDATIAConfigDb
 
 					Dim sqlCmdTable As String
 
-					Dim tim As DateTime = Now
 					Dim checkPos As Integer = -1
 					For Each table As String In WelroNor.ELDATIATablesCheckArr
 						sqlCmdTable = "Select TOP 1 * FROM " & table
@@ -754,7 +751,6 @@ Partial Public Class ELDATIAConfigDb
 			sqlstr = ConvertSQLStr(sqlstr)
 			Dim cmd As New System.Data.OleDb.OleDbCommand(sqlstr, cn)
 
-			sqlstr = sqlstr
 			AllSQLCmdStBld.Append(sqlstr & vbCrLf)
 
 			cmd.ExecuteNonQuery()
@@ -776,8 +772,6 @@ Partial Public Class ELDATIAConfigDb
 	''' reaches the caller.
 	''' </summary>
 	Public Shared Function RunNonQueryParams(sqlstr As String, ignoreError As Boolean, ParamArray Params() As System.Data.Common.DbParameter) As Boolean
-		Dim res As Boolean = False
-
 		Dim cn As System.Data.OleDb.OleDbConnection = getDbConn()
 		If cn.State <> ConnectionState.Open Then cn.Open()
 		sqlstr = ConvertSQLStr(sqlstr)
@@ -867,14 +861,13 @@ Partial Public Class ELDATIAConfigDb
 				If File.Exists(MDBFullFileName) Then
 					Dim cnFileLines() As String = File.ReadAllLines(MDBFullFileName)
 					If cnFileLines IsNot Nothing AndAlso cnFileLines.Length > 0 Then
-						Dim sqlserver() As String = File.ReadAllLines(MDBFullFileName)
-						res = sqlserver(0)
-						If sqlserver.Length > 1 AndAlso sqlserver(1) <> String.Empty Then
-							pELDATIAConfig_SchemaName = sqlserver(1).Trim
+						res = cnFileLines(0)
+						If cnFileLines.Length > 1 AndAlso cnFileLines(1) <> String.Empty Then
+							pELDATIAConfig_SchemaName = cnFileLines(1).Trim
 						End If
 
-						If sqlserver.Length > 2 AndAlso sqlserver(2) <> String.Empty AndAlso Directory.Exists(sqlserver(2)) Then
-							pELDATIAConfig_ExportDir = sqlserver(2)
+						If cnFileLines.Length > 2 AndAlso cnFileLines(2) <> String.Empty AndAlso Directory.Exists(cnFileLines(2)) Then
+							pELDATIAConfig_ExportDir = cnFileLines(2)
 						End If
 
 					Else
@@ -885,10 +878,9 @@ Partial Public Class ELDATIAConfigDb
 			ElseIf MDBFullFileName.ToUpper.EndsWith(".WEBDEF") Then
 				Dim cnFileLines() As String = File.ReadAllLines(MDBFullFileName)
 				If cnFileLines IsNot Nothing AndAlso cnFileLines.Length > 0 Then
-					Dim sqlserver() As String = File.ReadAllLines(MDBFullFileName)
-					apiurlBase = sqlserver(0)
-					If sqlserver.Length > 1 AndAlso sqlserver(1) <> String.Empty Then
-						apiurltoken = sqlserver(1).Trim
+					apiurlBase = cnFileLines(0)
+					If cnFileLines.Length > 1 AndAlso cnFileLines(1) <> String.Empty Then
+						apiurltoken = cnFileLines(1).Trim
 					End If
 				Else
 					MessageAdd("Konfigurationsdatei leer", "ELDATIAConfigDB-->GetOleConnectionstring")
@@ -910,7 +902,7 @@ Partial Public Class ELDATIAConfigDb
 			Dim MdbFileDlg As System.Windows.Forms.FileDialog = New System.Windows.Forms.OpenFileDialog
 			MdbFileDlg.CheckFileExists = True
 			MdbFileDlg.Filter = "MS-SQL Server Verbindung (*.sqldef)|*.sqldef|Direkte Webverbindung (*.webdef)|*.webdef|MS-AccessDatei (*.mdb)|*.mdb"
-			MdbFileDlg.InitialDirectory = Left(ELDATIAConfigDB.ELDATIAConfig_TORTERIOAcadAppsBase, 1) & (Mid(ELDATIAConfigDB.ELDATIAConfig_TORTERIOAcadAppsBase, 2) & "\ELDATIA\ConfigDB").Replace("\\", "\")
+			MdbFileDlg.InitialDirectory = Left(ELDATIAConfigDb.ELDATIAConfig_TORTERIOAcadAppsBase, 1) & (Mid(ELDATIAConfigDb.ELDATIAConfig_TORTERIOAcadAppsBase, 2) & "\ELDATIA\ConfigDB").Replace("\\", "\")
 			MdbFileDlg.Title = "ELDATIA-ConfigDatenbank auswählen"
 			Dim dlgres As System.Windows.Forms.DialogResult = TORTERIOMessaging.UiThread().Invoke(New Func(Of System.Windows.Forms.DialogResult)(AddressOf MdbFileDlg.ShowDialog))
 
@@ -974,7 +966,6 @@ Partial Public Class ELDATIAConfigDb
 	End Function
 	Public Shared Function GetXrefDb(xrefName As String, handle As String) As Teigha.DatabaseServices.Database
 		Dim res As Teigha.DatabaseServices.Database = Nothing
-		Dim tstres As String = xrefName
 		Dim xref As XrefConnection = GetXrefConnection(xrefName, handle)
 		If xref IsNot Nothing Then res = xref.Database
 		Return res
@@ -1106,9 +1097,9 @@ Partial Public Class ELDATIAConfigDb
 	''' the name and a ' in the values are doubled. Returns defaultValue when the result is NULL or
 	''' the call fails.
 	''' </summary>
-	Public Shared Function GetEldatiaIdFromDB(funtionName As String, attributeValues As String, configId As Integer, Optional defaultValue As String = "") As String
+	Public Shared Function GetEldatiaIdFromDB(functionName As String, attributeValues As String, configId As Integer, Optional defaultValue As String = "") As String
 		Dim res As String = defaultValue
-		Dim qres = RunSkalar("select [dbo].[" & Replace(funtionName, "]", "]]") & "] (" & configId & ",'" & Replace(attributeValues, "'", "''") & "')")
+		Dim qres = RunSkalar("select [dbo].[" & Replace(functionName, "]", "]]") & "] (" & configId & ",'" & Replace(attributeValues, "'", "''") & "')")
 		If qres IsNot Nothing AndAlso Not IsDBNull(qres) Then
 			res = qres.ToString
 		End If

@@ -1061,9 +1061,9 @@ Partial Public Class WelroNor
             Dim RetVal As Polyline = Nothing
             Try
                 Dim PLine As New Polyline
-                Dim Colla As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(PLine2D, segdist / 10, segdist)
-                For I As Integer = 0 To Colla.Count - 1
-                    PLine.AddVertexAt(I, New Point2d(Colla.Item(I).X, Colla.Item(I).Y), 0, 0, 0)
+                Dim SampledPnts As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(PLine2D, segdist / 10, segdist)
+                For I As Integer = 0 To SampledPnts.Count - 1
+                    PLine.AddVertexAt(I, New Point2d(SampledPnts.Item(I).X, SampledPnts.Item(I).Y), 0, 0, 0)
                 Next
                 PLine.Closed = PLine2D.Closed
                 RetVal = PLine
@@ -1372,10 +1372,10 @@ Partial Public Class WelroNor
                                            OrigObject As DBObject) As Boolean
             Dim RetVal As Boolean = False
             Try
-                Dim EldatiaEedValue As String = IIf(isGeom, "ELDATIA_HANDLE_ID", "ELDATIA_HANDLE_OUTLINE").ToString
-                Dim rb As New ResultBuffer(New TypedValue(CType(DxfCode.ExtendedDataRegAppName, Integer), EldatiaEedAppName), _
-                                           New TypedValue(Fix(DxfCode.ExtendedDataAsciiString), EldatiaEedValue), _
-                                           New TypedValue(Fix(DxfCode.ExtendedDataAsciiString), Hex(OrigObject.Handle.Value).ToString))
+                Dim EldatiaEedValue As String = If(isGeom, "ELDATIA_HANDLE_ID", "ELDATIA_HANDLE_OUTLINE")
+                Dim rb As New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, EldatiaEedAppName), _
+                                           New TypedValue(DxfCode.ExtendedDataAsciiString, EldatiaEedValue), _
+                                           New TypedValue(DxfCode.ExtendedDataAsciiString, Hex(OrigObject.Handle.Value)))
                 ' Replaces any earlier ELDATIA entry on the entity; failures are logged and return
                 ' False.
                 EldatiaResEnt.XData = rb
@@ -1413,17 +1413,17 @@ Partial Public Class WelroNor
             Try
                 Dim GEnt As Entity = TORTERIOAcTools.getObjectByObjectID(TrAct, GeomResObjID, OpenMode.ForWrite)
                 Dim rb As New ResultBuffer
-                rb.Add(New TypedValue(Fix(DxfCode.ExtendedDataRegAppName), EldatiaEedAppName))
-                rb.Add(New TypedValue(Fix(DxfCode.ExtendedDataAsciiString), "ELDATIA_HANDLE_ID"))
-                rb.Add(New TypedValue(Fix(DxfCode.ExtendedDataAsciiString), Hex(LabelObjID.Handle.Value)))
+                rb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, EldatiaEedAppName))
+                rb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, "ELDATIA_HANDLE_ID"))
+                rb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, Hex(LabelObjID.Handle.Value)))
                 GEnt.XData = rb
 
                 Dim LEnt As Entity = TORTERIOAcTools.getObjectByObjectID(TrAct, LabelObjID, OpenMode.ForWrite)
 
                 Dim rb2 As New ResultBuffer
-                rb2.Add(New TypedValue(Fix(DxfCode.ExtendedDataRegAppName), EldatiaEedAppName))
-                rb2.Add(New TypedValue(Fix(DxfCode.ExtendedDataAsciiString), "ELDATIA_HANDLE_OUTLINE"))
-                rb2.Add(New TypedValue(Fix(DxfCode.ExtendedDataAsciiString), Hex(GeomResObjID.Handle.Value)))
+                rb2.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, EldatiaEedAppName))
+                rb2.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, "ELDATIA_HANDLE_OUTLINE"))
+                rb2.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, Hex(GeomResObjID.Handle.Value)))
                 LEnt.XData = rb2
             Catch ex As Exception
             End Try
@@ -1592,7 +1592,7 @@ Partial Public Class WelroNor
             Dim typeStr As String = Me.GetType.ToString
             If typeStr = GetType(ELDATIAResultArea).ToString Then
                 RetNode.Text = "Fläche: " & msgStr
-                RetNode.Tag = CType(Me, ELDATIAResultArea)
+                RetNode.Tag = Me
                 ' Areas whose message contains this text get one child node per label. A reworded
                 ' message drops those child nodes.
                 If msgStr Like "*Mehr als ein Label*" Then
@@ -1605,16 +1605,16 @@ Partial Public Class WelroNor
                 End If
             ElseIf typeStr = GetType(ELDATIAResultLine).ToString Then
                 RetNode.Text = "Linie: " & msgStr
-                RetNode.Tag = CType(Me, ELDATIAResultLine)
+                RetNode.Tag = Me
             ElseIf typeStr = GetType(ELDATIAResultPoint).ToString Then
                 RetNode.Text = "Punkt: " & msgStr
-                RetNode.Tag = CType(Me, ELDATIAResultPoint)
+                RetNode.Tag = Me
             ElseIf typeStr = GetType(ELDATIAResultLabel).ToString Then
                 RetNode.Text = "Label: " & msgStr
-                RetNode.Tag = CType(Me, ELDATIAResultLabel)
+                RetNode.Tag = Me
             ElseIf typeStr = GetType(ELDATIAResultErrorObj).ToString Then
                 RetNode.Text = "Fehler: " & msgStr
-                RetNode.Tag = CType(Me, ELDATIAResultErrorObj)
+                RetNode.Tag = Me
             End If
             ' Sources outside model space get a suffix on the node text.
             If Not Me.pOrigEntInModelSpace Then
@@ -1636,7 +1636,7 @@ Partial Public Class WelroNor
                           mmath.PointOnArea(Pnts, Pnt))
                 If RetVal Then
                     pl3d = New Polyline3d(Poly3dType.SimplePoly, Pnts, True)
-                    Dim ml As New MPolygon_TORTERIO(CType(pl3d, Curve))
+                    Dim ml As New MPolygon_TORTERIO(pl3d)
 
                     ' With 5 passes and 5 allowed fails, this confirms every point whose rays all
                     ' hit the boundary (see isInsidePolygon_OLD).
@@ -1805,21 +1805,21 @@ Partial Public Class WelroNor
                             Dim OccurTouch As Integer = 0
                             For I As Integer = 0 To InterSectPntsColl.Count - 1
                                 For EdgeIndex As Integer = 0 To stretchpoints.Count - 1
-                                    Dim PnTanZwQwp1 As Line = Nothing
+                                    Dim EdgeLine As Line = Nothing
                                     ' The last stretch point is joined back to the first, closing
                                     ' the edge ring.
                                     If EdgeIndex < stretchpoints.Count - 1 Then
-                                        PnTanZwQwp1 = New Line(stretchpoints(EdgeIndex), stretchpoints(EdgeIndex + 1))
+                                        EdgeLine = New Line(stretchpoints(EdgeIndex), stretchpoints(EdgeIndex + 1))
                                     Else
-                                        PnTanZwQwp1 = New Line(stretchpoints(EdgeIndex), stretchpoints(0))
+                                        EdgeLine = New Line(stretchpoints(EdgeIndex), stretchpoints(0))
                                     End If
-                                    If InterSectPntsColl(I).DistanceTo(PnTanZwQwp1.GetClosestPointTo(InterSectPntsColl(I), False)) <= Tolerance Then
+                                    If InterSectPntsColl(I).DistanceTo(EdgeLine.GetClosestPointTo(InterSectPntsColl(I), False)) <= Tolerance Then
                                         OccurTouch += 1
                                     End If
                                     ' The temporary edge line is never added to the database, so
                                     ' it is disposed on every iteration.
-                                    PnTanZwQwp1.Dispose()
-                                    PnTanZwQwp1 = Nothing
+                                    EdgeLine.Dispose()
+                                    EdgeLine = Nothing
                                 Next
                             Next
                             If OccurTouch Mod 2 = 1 Then
@@ -1833,7 +1833,6 @@ Partial Public Class WelroNor
                         End If
                     End If
                     PasCount += 1
-                    'STRAHLNDREAIONERRÖTATION
                     RadStart += (Math.PI * 3) / PasCount
                     ' RadStart grows by 3*pi/PasCount on each pass, and the ray is rotated by the
                     ' whole running total, so the turns compound. With a start angle a, pass 1
@@ -1872,23 +1871,23 @@ Partial Public Class WelroNor
         End Function
         ''' <summary>
         ''' GewerkItem Nothing means all Gewerke. Labels are excluded by exact type unless
-        ''' IncludeLables is set. Always returns a list, empty for a Nothing source.
+        ''' IncludeLabels is set. Always returns a list, empty for a Nothing source.
         ''' </summary>
         Public Shared Function getFilteredObjs(ByRef SourceObjs As List(Of ELDATIAResultObj), _
                                                ByRef GewerkItem As ELDATIAGewerkItem, _
-                                               IncludeLables As Boolean) As List(Of ELDATIAResultObj)
+                                               IncludeLabels As Boolean) As List(Of ELDATIAResultObj)
             Dim RetVal As New List(Of ELDATIAResultObj)
             If Not SourceObjs Is Nothing Then
                 If Not GewerkItem Is Nothing Then
                     For Each ROI As ELDATIAResultObj In SourceObjs
                         If ROI.pGewerkID = GewerkItem.GewerkID Then
-                            If IncludeLables OrElse Not ROI.GetType.Equals(GetType(ELDATIAResultLabel)) Then
+                            If IncludeLabels OrElse Not ROI.GetType.Equals(GetType(ELDATIAResultLabel)) Then
                                 RetVal.Add(ROI)
                             End If
                         End If
                     Next
                 Else
-                    If IncludeLables Then
+                    If IncludeLabels Then
                         RetVal.AddRange(SourceObjs)
                     Else
                         For Each ROI As ELDATIAResultObj In SourceObjs
@@ -2445,7 +2444,7 @@ Partial Public Class WelroNor
                 ' Keys are the block name and old tag joined by ":" and upper-cased, for example
                 ' "DOOR:NR". A hit switches to the new tag name.
                 If AttTransColl.Contains(TestStr) Then
-                    Dim ATI As ELDATIAAttTranslateItem = TryCast(AttTransColl.Item(ELDATIAAttTranslateItem.getSearchKey(BlockName, Name)), ELDATIAAttTranslateItem)
+                    Dim ATI As ELDATIAAttTranslateItem = TryCast(AttTransColl.Item(TestStr), ELDATIAAttTranslateItem)
                     pNameTranslated = ATI.TagStrNew
                 Else
                     pNameTranslated = pNameOrig

@@ -59,7 +59,7 @@ Public Class ConfigDbTests
     End Function
 
     <Fact>
-    Public Sub Job5_FileCheckedAndConnectionString()
+    Public Sub FileCheckedAndConnectionString()
         For Each name As String In {"cfg.mdb", "cfg.accdb", "cfg.sqldef"}
             Assert.Equal(F.Use(name), C.getFullFilenameChecked(False))
         Next
@@ -87,9 +87,9 @@ Public Class ConfigDbTests
 
     ''' <summary>The windows open (their titles, in order) when the configured file is File and the dialog shows; it is closed at once.</summary>
     Private Shared Function WindowsAtDialog(file As String) As String()
-        For Each frm As Windows.Forms.Form In OpenForms()
-            frm.Invoke(Sub() frm.Close())
-        Next
+        ' Closed on the library's UI thread, after the windows that earlier tests still have queued there.
+        Dim ui As Windows.Forms.Control = GetType(TORTERIO.TORTERIOTools.TORTERIOMessaging).GetMethod("UiThread", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing)
+        ui.Invoke(Sub() OpenForms().ForEach(Sub(frm) frm.Close()))
         C.ELDATIAConfig_MdbFullFileName = file
         Dim atDialog As String() = Nothing
         Dim closer As New Threading.Thread(
@@ -116,7 +116,7 @@ Public Class ConfigDbTests
     ''' the dialog opens.
     ''' </summary>
     <Fact>
-    Public Sub Job5_RefusedFileOpensDialog()
+    Public Sub RefusedFileOpensDialog()
         Assert.Equal({"TORTERIO - Meldungen", "ELDATIA-ConfigDatenbank auswählen"}, WindowsAtDialog(F.Use("bad.mdb")))
         Dim errWindow As Windows.Forms.Form = OpenForms()(0)
         Assert.Contains("T_CHECKATTRIBUTEVALUES", errWindow.Invoke(Function() errWindow.Controls(0).Text))
@@ -124,7 +124,7 @@ Public Class ConfigDbTests
     End Sub
 
     <Theory, InlineData("cfg.mdb"), InlineData("cfg.sqldef")>
-    Public Sub Job6_ConfigNames(db As String)
+    Public Sub ConfigNames(db As String)
         F.Use(db)
         Dim cfgs As List(Of WelroNor.ELDATIAConfigItem) = C.getConfigNames()
         Assert.Equal({1, 4}, cfgs.Select(Function(x) x.ConfigID))
@@ -134,7 +134,7 @@ Public Class ConfigDbTests
     End Sub
 
     <Theory, InlineData("cfg.mdb"), InlineData("cfg.sqldef")>
-    Public Sub Job7_GewerkItems(db As String)
+    Public Sub GewerkItems(db As String)
         F.Use(db)
         Dim items As List(Of WelroNor.ELDATIAGewerkItem) = C.getGewerkItems(1)
         Assert.Equal({10, 11}, items.Select(Function(x) x.GewerkID))
@@ -151,7 +151,7 @@ Public Class ConfigDbTests
     End Sub
 
     <Theory, InlineData("cfg.mdb"), InlineData("cfg.sqldef")>
-    Public Sub Job8_AddFuncItems(db As String)
+    Public Sub AddFuncItems(db As String)
         F.Use(db)
         Assert.Equal({1, 2}, C.getAddFuncItems(1).Select(Function(x) x.FuncID))
         Dim pump As WelroNor.ELDATIAAddFuncItem = WelroNor.ELDATIAAddFuncItem.GetAddFuncItemByID(1)
@@ -162,7 +162,7 @@ Public Class ConfigDbTests
     End Sub
 
     <Theory, InlineData("cfg.mdb"), InlineData("cfg.sqldef")>
-    Public Sub Job9_EndDates(db As String)
+    Public Sub EndDates(db As String)
         F.Use(db)
         Dim trades As List(Of WelroNor.ELDATIAGewerkItem) = C.getGewerkItems(1).Where(Function(x) x.GewerkID = 10).ToList
         Assert.True(C.setEndDatesTEMP("a.dwg", trades, True))
@@ -176,7 +176,7 @@ Public Class ConfigDbTests
     End Sub
 
     <Theory, InlineData("cfg.mdb"), InlineData("cfg.sqldef")>
-    Public Sub Job10_AttTranslateStrings(db As String)
+    Public Sub AttTranslateStrings(db As String)
         F.Use(db)
         Dim res As Microsoft.VisualBasic.Collection = C.getAttTranslateStrings()
         Assert.Equal(6, res.Count)
@@ -186,7 +186,7 @@ Public Class ConfigDbTests
     End Sub
 
     <Theory, InlineData("cfg.mdb"), InlineData("cfg.sqldef")>
-    Public Sub Job11_CheckAttValueItems(db As String)
+    Public Sub CheckAttValueItems(db As String)
         F.Use(db)
         Dim items As List(Of WelroNor.ELDATIACheckAttValueItem) = C.getCheckAttValueItems()
         Assert.Equal({"TUER*", "FENSTER"}, items.Select(Function(x) x.BlName))
@@ -200,7 +200,7 @@ Public Class ConfigDbTests
     End Sub
 
     <Theory, InlineData("cfg.mdb"), InlineData("cfg.sqldef")>
-    Public Sub Job12_RunSql(db As String)
+    Public Sub RunSql(db As String)
         F.Use(db)
         Assert.Equal("Plan A", C.RunQuery("SELECT CONFIG_NAME1 FROM %SCHEMA%T_CONFIG_UEBERNAHME_BESCHREIB WHERE CONFIG_ID = 1").Rows(0)(0))
         Assert.True(C.isConnectionOpen())
@@ -220,14 +220,14 @@ Public Class ConfigDbTests
     End Sub
 
     <Fact>
-    Public Sub Job13_IdFromDbFunction()
+    Public Sub IdFromDbFunction()
         F.Use("cfg.sqldef")
         Assert.Equal("a'b-7", C.GetEldatiaIdFromDB(F.Schema.ToUpper & "_ID", "a'b", 7, "none"))
         Assert.Equal("none", C.GetEldatiaIdFromDB("NoSuchFunction", "a", 7, "none"))
     End Sub
 
     <Theory, InlineData("cfg.mdb"), InlineData("cfg.sqldef")>
-    Public Sub Job14_IfcGewerke(db As String)
+    Public Sub IfcGewerke(db As String)
         F.Use(db)
         Assert.Equal("10=IfcSpace,11=IfcDoor", String.Join(",", C.getIfcGewerke().Select(Function(kv) kv.Key & "=" & kv.Value)))
     End Sub

@@ -6,7 +6,7 @@ Imports TORTERIO.ELDATIA.WelroNor
 Imports TORTERIO.TORTERIOAcadConn
 Imports C = TORTERIO.ELDATIA.ELDATIAConfigDb
 
-''' <summary>Jobs 17-25 on the CAD host stand-in, and the rules of the own TORTERIOAcadConn layer.</summary>
+''' <summary>Selection, result objects, links, errors, labels and xrefs on the CAD host stand-in, and the rules of the own TORTERIOAcadConn layer.</summary>
 Public Class DrawingTests
     Private Shared ReadOnly RoomArea As Double = 100 + 12.5 * Math.PI, RoomLength As Double = 30 + 5 * Math.PI
 
@@ -51,7 +51,7 @@ Public Class DrawingTests
     End Function
 
     <Fact>
-    Public Sub Job17_SelectSourcesAndLabels()
+    Public Sub SelectSourcesAndLabels()
         Dim names As New Dictionary(Of Long, String), doc As Document = SelPlan(names)
         Dim area As ELDATIASelectFilter = Filter(3, "LWPOLY")
         Assert.Equal("room,line", Named(area.getOrigGeomObjects(doc), names))
@@ -115,7 +115,7 @@ Public Class DrawingTests
     <InlineData("flat", 3, "ErrorObj", 0, 0, 0, "Fläche = 0")>
     <InlineData("open", 3, "ErrorObj", 0, 0, 0, "nicht geschlossene Geometrie")>
     <InlineData("line", 3, "ErrorObj", 0, 0, 0, "Undefinierter AutoCAD-Geometrietyp")>
-    Public Sub Job18_CreateEldatiaObj(kind As String, type As Integer, cls As String, v1 As Double, v2 As Double, tol As Double, text As String)
+    Public Sub CreateEldatiaObj(kind As String, type As Integer, cls As String, v1 As Double, v2 As Double, tol As Double, text As String)
         Dim db As New Database(True, True), tr As Transaction = db.TransactionManager.StartTransaction
         Dim res As List(Of ELDATIAResultObj) = Build(db, Source(kind, db), Filter(type, "LWPOLY", If(kind = "block", "BLOCK-ATTRIBUTNAME", "TEXTINHALT"), "nr"))
         Assert.All(res, Sub(r) Assert.Equal("ELDATIAResult" & cls, r.GetType.Name))
@@ -138,7 +138,7 @@ Public Class DrawingTests
     End Sub
 
     <Fact>
-    Public Sub Job19_PointProperties()
+    Public Sub PointProperties()
         Dim db As New Database(True, True), tr As Transaction = db.TransactionManager.StartTransaction
         Dim br As BlockReference = Insert(db, BlockFile("RNR", "NR=R101", "NAME=it's"), P(5, 5))
         br.Rotation = 0.5 : br.ScaleFactors = New Scale3d(2, 2, 2)
@@ -160,7 +160,7 @@ Public Class DrawingTests
     End Sub
 
     <Fact>
-    Public Sub Job19_AreaAndLineProperties()
+    Public Sub AreaAndLineProperties()
         Dim db As New Database(True, True), tr As Transaction = db.TransactionManager.StartTransaction
         Dim area = CType(Build(db, Room(), Filter(3, "LWPOLY")).Single, ELDATIAResultArea)
         Assert.Equal(RoomArea, area.Area, 9)
@@ -188,7 +188,7 @@ Public Class DrawingTests
     <InlineData(9.5, 14, False)>
     <InlineData(20, 5, False)>
     <InlineData(10, 5, True)>
-    Public Sub Job20_PointInsideArea(x As Double, y As Double, inside As Boolean)
+    Public Sub PointInsideArea(x As Double, y As Double, inside As Boolean)
         Dim db As New Database(True, True), tr As Transaction = db.TransactionManager.StartTransaction
         Dim crv As Polyline = Room()
         Dim area = CType(Build(db, crv, Filter(3, "LWPOLY")).Single, ELDATIAResultArea)
@@ -202,7 +202,7 @@ Public Class DrawingTests
     End Sub
 
     <Fact>
-    Public Sub Job20_OnLineAndCrossing()
+    Public Sub OnLineAndCrossing()
         Dim db As New Database(True, True), tr As Transaction = db.TransactionManager.StartTransaction
         Dim line = CType(Build(db, New Line(P(0, 0), P(10, 0)), Filter(2, "LINE")).Single, ELDATIAResultLine)
         Assert.True(ELDATIAResultObj.isonLine(line, P(5, 0.005), 0.01, 1, 5, 5))
@@ -213,7 +213,7 @@ Public Class DrawingTests
     End Sub
 
     <Fact>
-    Public Sub Job21_DoubleIDsFilterAndOrder()
+    Public Sub DoubleIDsFilterAndOrder()
         Dim db As New Database(True, True)
         Dim objs As List(Of ELDATIAResultObj) = {Room(), Room(20), PL(True, 40, 0, 0, 42, 0, 0, 42, 2, 0), Room(60), Room(80)}.SelectMany(Function(e) Build(db, e, Filter(3, "LWPOLY"))).ToList
         For i As Integer = 0 To 4
@@ -242,7 +242,7 @@ Public Class DrawingTests
     End Function
 
     <Fact>
-    Public Sub Job22_LinkResultsToSources()
+    Public Sub LinkResultsToSources()
         Dim db As New Database(True, True), tr As Transaction = db.TransactionManager.StartTransaction
         Dim ids As ObjectId() = Add(db, "SRC", Room(), New DBText With {.TextString = "R1"})
         Dim geo As Entity = tr.GetObject(ids(0), OpenMode.ForWrite), txt As Entity = tr.GetObject(ids(1), OpenMode.ForWrite)
@@ -258,7 +258,7 @@ Public Class DrawingTests
     End Sub
 
     <Fact>
-    Public Sub Job23_ShowErrors()
+    Public Sub ShowErrors()
         Dim db As New Database(True, True), tr As Transaction = db.TransactionManager.StartTransaction
         TORTERIOAcTools.createLayer(tr, db, "SRC", 1, -1, 0, "", True, True, 0)
         Dim open As Polyline = PL(False, 3, 4, 0, 10, 4, 0, 10, 10, 0)
@@ -293,7 +293,7 @@ Public Class DrawingTests
     End Sub
 
     <Fact>
-    Public Sub Job10_AttributeTagTranslation()
+    Public Sub AttributeTagTranslation()
         Dim db As New Database(True, True), tr As Transaction = db.TransactionManager.StartTransaction
         Dim br As BlockReference = Insert(db, BlockFile("RNR", "ALTNR=R7", "Use=Buero"), P(5, 5))
         Dim trans As New Collection, ti As New ELDATIAAttTranslateItem("rnr", "altnr", "NR")
@@ -314,7 +314,7 @@ Public Class DrawingTests
     <InlineData("ROOMNO", True)>
     <InlineData("<BLOCKNAME>", False)>
     <InlineData("", False)>
-    Public Sub Job24_WriteLabelID(tag As String, written As Boolean)
+    Public Sub WriteLabelID(tag As String, written As Boolean)
         Dim db As New Database(True, True), tr As Transaction = db.TransactionManager.StartTransaction
         Dim area = CType(Build(db, Room(), Filter(3, "LWPOLY")).Single, ELDATIAResultArea)
         Dim ent As Entity = If(tag = "<TEXTINHALT>", tr.GetObject(Add(db, "SRC", New DBText With {.TextString = "R101"})(0), OpenMode.ForRead), Insert(db, BlockFile("RNR", "NR=R101"), P(5, 5)))
@@ -331,7 +331,7 @@ Public Class DrawingTests
     End Sub
 
     <Fact>
-    Public Sub Job25_LayoutConfigBlock()
+    Public Sub LayoutConfigBlock()
         Dim db As New Database(True, True), tr As Transaction = db.TransactionManager.StartTransaction
         Dim k As New TORTERIODrawingKonfig
         k.AddBlk(tr, Insert(db, BlockFile("KONFIG", "dbexport=1", "CFGID=7", "XRef2DB=J", "FMSPFAD=P:\plan"), P(0, 0)))
@@ -365,7 +365,7 @@ End Class
 
 Public Class DrawingXrefTests
     <Fact>
-    Public Sub Job16_XrefDrawings()
+    Public Sub XrefDrawings()
         Dim file As String = BlockFile("XREF1")
         Dim m As Matrix3d = Matrix3d.Rotation(Math.PI / 2, New Vector3d(0, 0, 1), New Point3d(1, 1, 0))
         C.XrefDbs = Nothing

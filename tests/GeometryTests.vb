@@ -2,7 +2,7 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 Imports TORTERIO.TORTERIOAcadConn
 
-''' <summary>Jobs 1-4 (mmath) and the arc division mmath rests on.</summary>
+''' <summary>mmath's plane geometry and the arc division it rests on.</summary>
 Public Class GeometryTests
     Private Shared Function P(x As Double, y As Double) As Point3d
         Return New Point3d(x, y, 0)
@@ -24,7 +24,7 @@ Public Class GeometryTests
     <InlineData(7.5, 5, False, True)>
     <InlineData(5, 5, False, True)>
     <InlineData(0, 3, False, True)>
-    Public Sub Job1_PointInOnArea(x As Double, y As Double, inside As Boolean, onEdge As Boolean)
+    Public Sub PointInOnArea(x As Double, y As Double, inside As Boolean, onEdge As Boolean)
         If Not onEdge Then
             Assert.Equal(If(inside, 1, 0), mmath.PointInArea(P(x, y), L))
             Dim l2d As New Point2dCollection
@@ -37,7 +37,7 @@ Public Class GeometryTests
 
     ''' <summary>Rings as GenIslands passes them (the start not repeated): every inner vertex counts.</summary>
     <Fact>
-    Public Sub Job1_IsCompInArea()
+    Public Sub IsCompInArea()
         Assert.True(mmath.IsCompInArea(L, Pts(1, 1, 3, 1, 3, 3, 1, 3)))
         Assert.False(mmath.IsCompInArea(L, Pts(4, 4, 6, 4, 6, 6, 4, 6)))
         Assert.False(mmath.IsCompInArea(L, Pts(0, 1, 3, 1, 3, 3, 1, 3)))
@@ -54,13 +54,13 @@ Public Class GeometryTests
     <InlineData(0, -1, 1.5)>
     <InlineData(1, -1, 1.75)>
     <InlineData(0, 0, 0)>
-    Public Sub Job2_AngleFromXAxis(dx As Double, dy As Double, turnsOfPi As Double)
+    Public Sub AngleFromXAxis(dx As Double, dy As Double, turnsOfPi As Double)
         Assert.Equal(turnsOfPi * Math.PI, mmath.AngleFromXAxis(P(3, 4), P(3 + dx, 4 + dy)), 9)
         Assert.Equal(turnsOfPi * Math.PI, mmath.AngleFromXAxis(New Point2d(3, 4), New Point2d(3 + dx, 4 + dy)), 9)
     End Sub
 
     <Fact>
-    Public Sub Job2_LineGeometry()
+    Public Sub LineGeometry()
         Dim v As Point3d
         Assert.Equal(4, mmath.NormalDist(P(0, 0), P(10, 0), P(3, 4), v), 9)
         Assert.Equal(P(3, 0), v)
@@ -95,7 +95,7 @@ Public Class GeometryTests
     <InlineData(1, 1, 1, 2, False, False, Double.NaN)>
     <InlineData(1, 1, 1, 2, False, True, 1)>
     <InlineData(0, 1, 2, 1, True, True, Double.NaN)>
-    Public Sub Job2_IntersectionVector(x1 As Double, y1 As Double, x2 As Double, y2 As Double, ext1 As Boolean, ext2 As Boolean, x As Double)
+    Public Sub IntersectionVector(x1 As Double, y1 As Double, x2 As Double, y2 As Double, ext1 As Boolean, ext2 As Boolean, x As Double)
         Dim none As New Point3d(Double.MaxValue, Double.MaxValue, Double.MaxValue)
         Assert.Equal(If(Double.IsNaN(x), none, P(x, 0)), mmath.IntersectionVector(P(0, 0), P(2, 0), P(x1, y1), P(x2, y2), ext1, ext2))
         ' The first line vertical: solved through Y.
@@ -104,7 +104,7 @@ Public Class GeometryTests
 
     ''' <summary>The hole runs against the outline whichever way it is given: area 100 - 4.</summary>
     <Theory, InlineData(False), InlineData(True)>
-    Public Sub Job3_CombinePolys(holeClockwise As Boolean)
+    Public Sub CombinePolys(holeClockwise As Boolean)
         Dim hole As Point3dCollection = If(holeClockwise, Pts(2, 2, 2, 4, 4, 4, 4, 2), Pts(2, 2, 4, 2, 4, 4, 2, 4))
         Dim first As Point3d = hole(1)
         Dim res As Point3dCollection = mmath.CombinePolys(Pts(0, 0, 10, 0, 10, 10, 0, 10), hole)
@@ -120,7 +120,7 @@ Public Class GeometryTests
 
     ''' <summary>A holds B, B holds C, D holds nothing: A less B and B less C, one level at a time.</summary>
     <Fact>
-    Public Sub Job3_GenIslands()
+    Public Sub GenIslands()
         Dim db As New Database(True, True)
         Dim sq = Function(x0 As Double, x1 As Double) PL(True, x0, x0, 0, x1, x0, 0, x1, x1, 0, x0, x1, 0)
         Dim ents As Entity() = {sq(1, 7), sq(0, 10), sq(2, 3), sq(20, 22)}
@@ -135,7 +135,7 @@ Public Class GeometryTests
     End Sub
 
     <Fact>
-    Public Sub Job4_GetBoundingPoly()
+    Public Sub GetBoundingPoly()
         ' Without lines: the convex hull, counter-clockwise from the lowest point.
         Dim hull As Point3dCollection = mmath.GetBoundingPoly(New DBObjectCollection From {
             PL(True, 0, 0, 0, 2, 0, 0, 2, 2, 0, 0, 2, 0), PL(True, 5, 1, 0, 6, 1, 0, 6, 3, 0, 5, 3, 0), New Arc(P(0, 0), 50, 0, 1)})

@@ -44,7 +44,7 @@ INSERT INTO T_ADDFUNC (ID, CONFIG_ID, ADDFUNC_BEZEICHNUNG, ADDFUNC_FUNCNAME, ADD
 End Class
 
 ''' <summary>
-''' Jobs 6, 7, 8 and 15, web side: the program checks the chosen .webdef file (which reads URL and
+''' Configurations, trades and add-on functions, web side: the program checks the chosen .webdef file (which reads URL and
 ''' token), then reads through the web service.
 ''' </summary>
 Public Class WebServiceTests
